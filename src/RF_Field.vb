@@ -1,0 +1,7 @@
+''' <summary>
+''' Holds one field name; Field stays Nothing until assigned, not an empty string.
+''' </summary>
+Public Class RF_Field
+    Public Property Field As String
+
+End Class
