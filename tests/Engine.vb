@@ -1,0 +1,25 @@
+Imports System.Reflection
+
+''' <summary>
+''' Starts RequestFlow as its callers do, through Statics.IxletecRoot and then Statics.RF. Statics
+''' keeps the first engine it built; Fresh drops it so that a test can watch a start of its own.
+''' </summary>
+Module Engine
+    Public ReadOnly Root As String = IO.Path.GetDirectoryName(GetType(Engine).Assembly.Location)
+
+    Function Fresh(Optional ByVal folder As String = Nothing) As RequestFlow
+        GetType(Statics).GetField("cRF", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+        Statics.IxletecRoot = If(folder, Root)
+        Return Statics.RF
+    End Function
+
+    ''' <summary>The error number less vbObjectError, and the message, of what a start raised.</summary>
+    Function StartError(Optional ByVal folder As String = Nothing) As Tuple(Of Integer, String)
+        Try
+            Fresh(folder)
+        Catch ex As Exception
+            Return Tuple.Create(Err.Number - vbObjectError, ex.Message)
+        End Try
+        Return Tuple.Create(0, "")
+    End Function
+End Module
