@@ -23,3 +23,25 @@ Module Engine
         Return Tuple.Create(0, "")
     End Function
 End Module
+
+''' <summary>The running engine, started on the shipped Ixletec.INI when no test has started it yet.</summary>
+Module Running
+    ReadOnly Property RF As RequestFlow
+        Get
+            Statics.IxletecRoot = Engine.Root
+            Return Statics.RF
+        End Get
+    End Property
+
+    ReadOnly Property IniPath As String
+        Get
+            Return IO.Path.Combine(Engine.Root, "Ixletec.INI")
+        End Get
+    End Property
+
+    ''' <summary>The lines of Logs\&lt;file&gt;.log under IxletecRoot ("" when there is none yet).</summary>
+    Function LogText(ByVal file As String) As String
+        Dim path = IO.Path.Combine(Engine.Root, "Logs", file & ".log")
+        Return If(IO.File.Exists(path), IO.File.ReadAllText(path), "")
+    End Function
+End Module

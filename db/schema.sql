@@ -1,0 +1,64 @@
+-- The RequestFlow database, in SQL that SQL Server and SQLite both take: the columns the code reads and writes.
+CREATE TABLE ID_EVENT (
+    EVENT_ID       int          NOT NULL PRIMARY KEY,
+    APPLICATION_ID int          NOT NULL,
+    PROCESS_ID     smallint     NULL,
+    EVENT_SEQ      smallint     NULL,
+    EVENT_DESC     varchar(50)  NULL,
+    EVENT_TYPE     smallint     NULL,
+    ICON_FILE      varchar(100) NULL,
+    NEXT_EVENT_ID  smallint     NULL,
+    ALT_EVENT_ID   smallint     NULL,
+    EVENT_RULE     varchar(255) NULL,
+    UPDATE1        varchar(20)  NULL,
+    UPDATE2        varchar(20)  NULL,
+    UPDATE3        varchar(20)  NULL
+);
+
+CREATE TABLE ID_APPLICATION (
+    APPLICATION_ID int         NOT NULL PRIMARY KEY,
+    APPLICATION    varchar(50) NOT NULL,
+    IDENTIFIER     varchar(50) NULL,
+    LOGIN_STATUS   varchar(10) NOT NULL,
+    SOLO_APP       char(1)     NULL
+);
+
+CREATE TABLE ID_ACCESS_USER (
+    ACCESS_USER varchar(20) NOT NULL PRIMARY KEY,
+    ACCESS_PASS varchar(20) NOT NULL
+);
+
+CREATE TABLE ID_AUDIT (
+    REQUEST_NUMBER varchar(20)   NOT NULL,
+    TIME_STAMP     datetime      NOT NULL,
+    STAT_LOCATION  char(1)       NULL,
+    STAT_FUNCTION  char(1)       NULL,
+    ACCESS_USER    varchar(20)   NOT NULL,
+    EXCEPTION_CODE char(3)       NULL,
+    NOTE           varchar(1000) NULL
+);
+
+CREATE TABLE ID_REQUEST (
+    REQUEST_NUMBER     varchar(20) NOT NULL PRIMARY KEY,
+    APPLICATION_ID     int         NOT NULL,
+    EVENT_ID           int         NOT NULL,
+    QUEUE_TYPE         varchar(10) NOT NULL,
+    REQUEST_STATUS     varchar(20) NULL,
+    REQUEST_TYPE       varchar(10) NOT NULL,
+    EXCEPTION_CODE     char(3)     NULL,
+    SUPPLIER_DATE_SENT datetime    NULL
+);
+
+CREATE VIEW IDV_REQUESTFLOW AS
+    SELECT APPLICATION_ID, EVENT_ID, QUEUE_TYPE, REQUEST_STATUS, REQUEST_NUMBER, REQUEST_TYPE, EXCEPTION_CODE, SUPPLIER_DATE_SENT
+    FROM ID_REQUEST;
+
+CREATE VIEW IDV_REQUESTFLOW_FIELDS AS
+    SELECT 'APPLICATION_ID' AS COLUMN_NAME
+    UNION ALL SELECT 'EVENT_ID'
+    UNION ALL SELECT 'QUEUE_TYPE'
+    UNION ALL SELECT 'REQUEST_STATUS'
+    UNION ALL SELECT 'REQUEST_NUMBER'
+    UNION ALL SELECT 'REQUEST_TYPE'
+    UNION ALL SELECT 'EXCEPTION_CODE'
+    UNION ALL SELECT 'SUPPLIER_DATE_SENT';
