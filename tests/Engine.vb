@@ -45,3 +45,32 @@ Module Running
         Return If(IO.File.Exists(path), IO.File.ReadAllText(path), "")
     End Function
 End Module
+
+Module Settings
+    ''' <summary>The running engine with an application's settings loaded afresh (the user from the INI).</summary>
+    Function Loaded(Optional ByVal application As String = "ILL Borrowing", Optional ByVal identifier As String = "") As RequestFlow
+        Dim flow = Running.RF
+        flow.AppLoginUserID = ""
+        flow.ID_LoadAppSettings(application, identifier)
+        Return flow
+    End Function
+
+    ''' <summary>Runs action with Ixletec.INI changed by edit, and puts the file back afterwards.</summary>
+    Sub WithIni(ByVal edit As Func(Of String, String), ByVal action As Action)
+        Dim original = IO.File.ReadAllText(IniPath)
+        IO.File.WriteAllText(IniPath, edit(original))
+        Try
+            action()
+        Finally
+            IO.File.WriteAllText(IniPath, original)
+        End Try
+    End Sub
+
+    Sub Sql(ByVal text As String)
+        Call New DB().ExecuteNonQuery(CommandType.Text, text)
+    End Sub
+
+    Function Scalar(ByVal text As String) As Object
+        Return New DB().ExecuteScalar(CommandType.Text, text)
+    End Function
+End Module
