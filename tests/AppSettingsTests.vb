@@ -1,8 +1,7 @@
 Public Class AppSettingsTests
     <Fact>
     Public Sub LoadAppSettingsReadsTheSectionAndTheTrialCheckSaysFalse()
-        Dim flow = Running.RF
-        flow.AppLoginUserID = ""
+        Dim flow = Fresh()
         Assert.False(flow.ID_LoadAppSettings("ILL Borrowing"))
         Assert.StartsWith("The Activation Key is invalid or has expired.", flow.LastErrorMessage)
         Assert.Equal("ILL Borrowing", flow.Section)

@@ -29,17 +29,24 @@ Public Class Session
 
     Public Sub Run()
         Try
-            Dim type As Byte, message As Byte() = Nothing
-            While ReadMessage(type, message)
+            Dim type, status As Byte, message As Byte() = Nothing
+            While ReadMessage(type, status, message)
                 Dim output As New Tokens
-                Select Case type
-                    Case 18 : PreLogin(output)
-                    Case 16 : Login(message, output)
-                    Case 1 : SqlBatch(Encoding.Unicode.GetString(message, HeadersLength(message), message.Length - HeadersLength(message)), output)
-                    Case 3 : Rpc(New BinaryReader(New MemoryStream(message, HeadersLength(message), message.Length - HeadersLength(message)), Encoding.Unicode), output)
-                    Case 14 : TransactionManager(New BinaryReader(New MemoryStream(message, HeadersLength(message), message.Length - HeadersLength(message))), output)
-                    Case 6 : output.Done(&HFD, &H20)
-                End Select
+                Try
+                    If (status And &H18) <> 0 Then Reset()
+                    Select Case type
+                        Case 18 : PreLogin(output)
+                        Case 16 : Login(message, output)
+                        Case 1 : SqlBatch(Encoding.Unicode.GetString(message, HeadersLength(message), message.Length - HeadersLength(message)), output)
+                        Case 3 : Rpc(New BinaryReader(New MemoryStream(message, HeadersLength(message), message.Length - HeadersLength(message)), Encoding.Unicode), output)
+                        Case 14 : TransactionManager(New BinaryReader(New MemoryStream(message, HeadersLength(message), message.Length - HeadersLength(message))), output)
+                        Case 6 : output.Done(&HFD, &H20)
+                    End Select
+                Catch ex As Exception When type <> 6
+                    output = New Tokens
+                    output.Error(50000, 16, ex.Message)
+                    output.Done(&HFD, 2)
+                End Try
                 Send(output.ToArray())
             End While
         Catch ex As IOException
@@ -49,12 +56,23 @@ Public Class Session
         End Try
     End Sub
 
+    ''' <summary>A pooled connection handed to a new user: what its last user left open is rolled back.</summary>
+    Private Sub Reset()
+        fmtOnly = False
+        browse = False
+        Try
+            Execute("ROLLBACK")
+        Catch ex As SqliteException ' no transaction was open
+        End Try
+    End Sub
+
     ''' <summary>Reads the packets of one message; False once the client has gone.</summary>
-    Private Function ReadMessage(ByRef type As Byte, ByRef message As Byte()) As Boolean
+    Private Function ReadMessage(ByRef type As Byte, ByRef status As Byte, ByRef message As Byte()) As Boolean
         Dim body As New MemoryStream
         Dim header(7) As Byte
         Do
             If Not ReadFully(header) Then Return False
+            If body.Length = 0 Then status = header(1)
             type = header(0)
             Dim payload(header(2) * 256 + header(3) - 9) As Byte
             If Not ReadFully(payload) Then Return False
