@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Program.vb): SQL Server's column types for SQLite's results.
 Imports System.Globalization
 Imports System.Text.RegularExpressions
 

@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Program.vb): the TDS tokens of its responses.
 ''' <summary>
 ''' Builds the token stream of one TDS response (little-endian, as TDS wants it).
 ''' </summary>
