@@ -66,11 +66,13 @@ Module Settings
         End Try
     End Sub
 
-    Sub Sql(ByVal text As String)
+    Sub Sql(ByVal text As String) ' DB has its settings once the engine has started
+        Dim started = Running.RF
         Call New DB().ExecuteNonQuery(CommandType.Text, text)
     End Sub
 
     Function Scalar(ByVal text As String) As Object
+        Dim started = Running.RF
         Return New DB().ExecuteScalar(CommandType.Text, text)
     End Function
 End Module
