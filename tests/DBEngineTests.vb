@@ -1,5 +1,3 @@
-Imports System.Data.Common
-
 ''' <summary>DB's data access on the running engine's settings, against a table of the tests' own.</summary>
 Public Class DBEngineTests
     Private ReadOnly db As New DB

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Starts RequestFlow as its callers do, through Statics.IxletecRoot and then Statics.RF. Statics
 ''' keeps the first engine it built; Fresh drops it so that a test can watch a start of its own.

@@ -1,6 +1,4 @@
 ' Part of the SQL Server stand-in (see Program.vb): SQL Server's column types for SQLite's results.
-Imports System.Globalization
-Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' One result column, typed as SQL Server would type it from the column's declared type in SQLite,

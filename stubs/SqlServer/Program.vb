@@ -2,8 +2,6 @@
 ' given first on its command line, speaks the part of TDS 7.4 that Mono's SqlClient sends, and runs
 ' each statement on SQLite (Mono.Data.Sqlite), one database file <catalog>.db per catalog in the
 ' folder given second. Logins are not checked: sign-in is not rebuilt.
-Imports System.Net
-Imports System.Net.Sockets
 
 Module Program
     Sub Main(ByVal args() As String)

@@ -1,8 +1,4 @@
 ' Part of the SQL Server stand-in (see Program.vb): one client connection's side of TDS.
-Imports System.Globalization
-Imports System.Net.Sockets
-Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 ''' <summary>
 ''' One client connection: reads TDS messages, answers each with one token stream.
