@@ -39,7 +39,7 @@ Public Class Session
                         Case 14 : TransactionManager(New BinaryReader(New MemoryStream(message, HeadersLength(message), message.Length - HeadersLength(message))), output)
                         Case 6 : output.Done(&HFD, &H20)
                     End Select
-                Catch ex As Exception When type <> 6
+                Catch ex As Exception
                     output = New Tokens
                     output.Error(50000, 16, ex.Message)
                     output.Done(&HFD, 2)
@@ -302,9 +302,7 @@ Public Class Session
             Case "10", "sp_executesql" : text = CStr(values(0)) : first = 2
             Case "13", "11" ' sp_prepexec, sp_prepare: @handle output, @params, @stmt
                 handle = Threading.Interlocked.Increment(nextHandle)
-                SyncLock prepared
-                    prepared(handle) = CStr(values(2))
-                End SyncLock
+                prepared(handle) = CStr(values(2))
                 If procedure = "13" Then text = CStr(values(2))
                 first = 3
             Case "12" : text = prepared(CInt(values(0))) : first = 1 ' sp_execute
