@@ -34,9 +34,9 @@ Public Class Session
                     Select Case type
                         Case 18 : PreLogin(output)
                         Case 16 : Login(message, output)
-                        Case 1 : SqlBatch(Encoding.Unicode.GetString(message, HeadersLength(message), message.Length - HeadersLength(message)), output)
-                        Case 3 : Rpc(New BinaryReader(New MemoryStream(message, HeadersLength(message), message.Length - HeadersLength(message)), Encoding.Unicode), output)
-                        Case 14 : TransactionManager(New BinaryReader(New MemoryStream(message, HeadersLength(message), message.Length - HeadersLength(message))), output)
+                        Case 1 : SqlBatch(Encoding.Unicode.GetString(AfterHeaders(message).ToArray()), output)
+                        Case 3 : Rpc(New BinaryReader(AfterHeaders(message), Encoding.Unicode), output)
+                        Case 14 : TransactionManager(New BinaryReader(AfterHeaders(message)), output)
                         Case 6 : output.Done(&HFD, &H20)
                     End Select
                 Catch ex As Exception
@@ -103,9 +103,10 @@ Public Class Session
         Loop Until offset = data.Length
     End Sub
 
-    ''' <summary>The length of the ALL_HEADERS block that opens batches, RPCs and transaction requests.</summary>
-    Private Shared Function HeadersLength(ByVal message As Byte()) As Integer
-        Return BitConverter.ToInt32(message, 0)
+    ''' <summary>What follows the ALL_HEADERS block that opens batches, RPCs and transaction requests.</summary>
+    Private Shared Function AfterHeaders(ByVal message As Byte()) As MemoryStream
+        Dim length = BitConverter.ToInt32(message, 0)
+        Return New MemoryStream(message, length, message.Length - length)
     End Function
 
     Private Sub PreLogin(ByVal output As Tokens)
