@@ -1396,7 +1396,7 @@ ID_PrivateProfileGetSectionErr:
                         Or FieldType = "DBTYPE_TIME" Or FieldType = "DTYPE_DATETIME" _
                         Or FieldType = "datetime") Then
                     lvDate = CType(reader.GetValue(FieldIndex), Date)
-                    lvEntryType = lvDate.ToString("yyyymmddHHMMss")
+                    lvEntryType = lvDate.ToString("yyyyMMddHHmmss")
 
                 End If
 

@@ -49,10 +49,11 @@ Public Class DBEngineTests
         Assert.Equal(1, db.ExecuteRow(CommandType.Text, "SELECT ID FROM T_ITEM ORDER BY ID")("ID"))
         Assert.Null(db.ExecuteRow(CommandType.Text, "SELECT ID FROM T_ITEM WHERE ID = 99"))
 
-        Using reader = db.ExecuteReader(CommandType.Text, "SELECT ID, NAME FROM T_ITEM ORDER BY ID")
+        Using reader = db.ExecuteReader(CommandType.Text, "SELECT ID, NAME, SEEN FROM T_ITEM ORDER BY ID")
             Assert.True(reader.Read())
             Assert.Equal("varchar", reader.GetDataTypeName(1))
             Assert.Equal("one", reader.GetString(1))
+            Assert.Equal("20261201100000", RF.ID2_AssignField(reader, "SEEN", True))
             Assert.True(reader.Read())
             Assert.False(reader.Read())
         End Using
