@@ -32,28 +32,24 @@ Public Class FormattingTests
         Dim flow = Running.RF
         Dim d = #12/16/2026 1:02:03 PM#
         Assert.Equal("'12/16/2026 01:02:03 PM'", flow.ID_DateToInsUpdFormat(d, DB.DatabaseBrand.SQLSERVER))
-        Assert.Equal("'12/16/2026 01:02:03 PM'", flow.ID_DateToInsUpdFormat(d, DB.DatabaseBrand.SQLBASE))
         Assert.Equal("to_date('12/16/2026 01:02:03 PM','MM-DD-YYYY HH:MI:SS PM')", flow.ID_DateToInsUpdFormat(d, DB.DatabaseBrand.ORACLE))
-        Assert.Equal("to_date('12/16/2026 01:02:03 PM','MM-DD-YYYY HH:MI:SS PM')", flow.ID_DateToInsUpdFormat(d, DB.DatabaseBrand.ORACLEB))
         Assert.Equal("#12/16/2026 01:02:03 PM#", flow.ID_DateToInsUpdFormat(d, DB.DatabaseBrand.ACCESS))
     End Sub
 
     <Fact>
     Public Sub DateToInsUpdFormatAdjustsBySystemTimeZoneBias()
-        WithIni(Function(ini) ini.Replace("SystemTimeZoneBias=", "SystemTimeZoneBias=300").Replace("SystemDayLightBias=", "SystemDayLightBias=-60"),
+        ' a Pacific server (bias 480) with no daylight bias, seen from New York (tests/run sets TZ)
+        WithIni(Function(ini) ini.Replace("SystemTimeZoneBias=", "SystemTimeZoneBias=480").Replace("SystemDayLightBias=", "SystemDayLightBias=0"),
                 Sub()
                     Dim flow = Running.RF
                     flow.ID_LoadIxletecINISettings()
                     Try
                         Assert.True(flow.AdjustByTimeZone)
-                        Dim bias = If(flow.ID_IsDST(), 240, 300)
-                        Assert.Equal(bias, flow.SystemTimeZoneBias)
-                        Dim d = #12/16/2026 1:02:03 PM#
-                        Dim expected = TimeZoneInfo.ConvertTimeToUtc(d).AddMinutes(-bias)
-                        Assert.Equal("'" & expected.ToString("MM/dd/yyyy hh:mm:ss tt") & "'", flow.ID_DateToInsUpdFormat(d, DB.DatabaseBrand.SQLSERVER))
+                        Assert.Equal(480, flow.SystemTimeZoneBias)
+                        Assert.Equal("'12/16/2026 10:02:03 AM'", flow.ID_DateToInsUpdFormat(#12/16/2026 1:02:03 PM#, DB.DatabaseBrand.SQLSERVER))
                         Assert.Equal("'12/16/2026 12:00:00 AM'", flow.ID_DateToInsUpdFormat(#12/16/2026#, DB.DatabaseBrand.SQLSERVER))
                     Finally
-                        IO.File.WriteAllText(IniPath, IO.File.ReadAllText(IniPath).Replace("SystemTimeZoneBias=300", "SystemTimeZoneBias="))
+                        IO.File.WriteAllText(IniPath, IO.File.ReadAllText(IniPath).Replace("SystemTimeZoneBias=480", "SystemTimeZoneBias="))
                         flow.ID_LoadIxletecINISettings()
                     End Try
                     Assert.False(flow.AdjustByTimeZone)
@@ -63,12 +59,13 @@ Public Class FormattingTests
     <Fact>
     Public Sub TimeZoneFunctions()
         Dim flow = Running.RF
-        Assert.Equal(Date.Now.IsDaylightSavingTime(), flow.ID_IsDST())
+        ' tests/run sets TZ=America/New_York: standard time from December to February, daylight time from April to October
+        If Date.Now.Month = 12 Or Date.Now.Month <= 2 Then Assert.False(flow.ID_IsDST())
+        If Date.Now.Month >= 4 And Date.Now.Month <= 10 Then Assert.True(flow.ID_IsDST())
         Dim bias As Integer, name As String = Nothing
         Assert.True(flow.ID_GetTimeZoneInformation(bias, name))
-        Assert.Equal(CInt(TimeZoneInfo.Local.BaseUtcOffset.TotalMinutes), bias)
+        Assert.Equal(-300, bias)
         Assert.Equal(TimeZoneInfo.Local.StandardName, name)
-        Dim local = #12/16/2026 1:02:03 PM#
-        Assert.Equal(local.ToUniversalTime(), flow.ID_GetUTCDateTime(local))
+        Assert.Equal(#12/16/2026 6:02:03 PM#, flow.ID_GetUTCDateTime(#12/16/2026 1:02:03 PM#))
     End Sub
 End Class

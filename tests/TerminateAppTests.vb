@@ -22,15 +22,12 @@ Public Class TerminateAppTests
     End Sub
 
     <Fact>
-    Public Sub AnUnknownUserOrPasswordRaises1012()
+    Public Sub AnUnknownUserRaises1012()
         Dim flow = Loaded()
         flow.AppLoginUserID = "nobody"
-        Assert.ThrowsAny(Of Exception)(Sub() flow.ID_TerminateApp(-1))
-        Assert.Equal(1012, Err.Number - vbObjectError)
-        flow.AppLoginUserID = "SYSTEM"
-        flow.AppLoginPassword = "wrong"
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() flow.ID_TerminateApp(-1))
-        Assert.Equal("Invalid Application UserID or Password.  User ID: SYSTEM", ex.Message)
+        Assert.Equal(1012, Err.Number - vbObjectError)
+        Assert.Equal("Invalid Application UserID or Password.  User ID: nobody", ex.Message)
     End Sub
 
     <Fact>

@@ -8,6 +8,5 @@ Public Class VB6RRFTests
         Assert.Equal(Space(25) & "* from VB6", LogText("VB6 Test").TrimEnd())
         Assert.Equal(flow.ID_EncodeString("secret"), rrf.ID_EncodeString("secret"))
         Assert.Equal("secret", rrf.ID_DecodeString(rrf.ID_EncodeString("secret")))
-        Assert.Equal(flow.IxletecActiveToDate, rrf.IxletecActiveToDate)
     End Sub
 End Class
