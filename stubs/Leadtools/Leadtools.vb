@@ -25,10 +25,7 @@ End Namespace
 
 Namespace Leadtools.Pdf
     Public Class PDFFile
-        Public ReadOnly Property FileName As String
-
         Public Sub New(ByVal fileName As String)
-            Me.FileName = fileName
         End Sub
 
         Public Sub InsertPagesFrom(ByVal insertAt As Integer, ByVal source As PDFFile, ByVal first As Integer, ByVal last As Integer)

@@ -37,7 +37,6 @@ Public Class Session
                         Case 1 : SqlBatch(Encoding.Unicode.GetString(AfterHeaders(message).ToArray()), output)
                         Case 3 : Rpc(New BinaryReader(AfterHeaders(message), Encoding.Unicode), output)
                         Case 14 : TransactionManager(New BinaryReader(AfterHeaders(message)), output)
-                        Case 6 : output.Done(&HFD, &H20)
                     End Select
                 Catch ex As Exception
                     output = New Tokens
@@ -53,14 +52,10 @@ Public Class Session
         End Try
     End Sub
 
-    ''' <summary>A pooled connection handed to a new user: what its last user left open is rolled back.</summary>
+    ''' <summary>A pooled connection handed to a new user: the last user's SET options are dropped.</summary>
     Private Sub Reset()
         fmtOnly = False
         browse = False
-        Try
-            Execute("ROLLBACK")
-        Catch ex As SqliteException ' no transaction was open
-        End Try
     End Sub
 
     ''' <summary>Reads the packets of one message; False once the client has gone.</summary>
@@ -284,7 +279,7 @@ Public Class Session
         Return columns
     End Function
 
-    ''' <summary>sp_executesql, and sp_prepexec, sp_prepare, sp_execute and sp_unprepare for prepared commands.</summary>
+    ''' <summary>sp_executesql, and sp_prepexec and sp_execute for prepared commands.</summary>
     Private Sub Rpc(ByVal r As BinaryReader, ByVal output As Tokens)
         Dim nameLength = r.ReadUInt16()
         Dim procedure = If(nameLength = &HFFFF, r.ReadUInt16().ToString(), New String(r.ReadChars(nameLength)))
@@ -300,14 +295,13 @@ Public Class Session
         Dim text As String = Nothing
         Dim handle As Integer
         Select Case procedure
-            Case "10", "sp_executesql" : text = CStr(values(0)) : first = 2
-            Case "13", "11" ' sp_prepexec, sp_prepare: @handle output, @params, @stmt
+            Case "10" : text = CStr(values(0)) : first = 2 ' sp_executesql
+            Case "13" ' sp_prepexec: @handle output, @params, @stmt
                 handle = Threading.Interlocked.Increment(nextHandle)
                 prepared(handle) = CStr(values(2))
-                If procedure = "13" Then text = CStr(values(2))
+                text = CStr(values(2))
                 first = 3
             Case "12" : text = prepared(CInt(values(0))) : first = 1 ' sp_execute
-            Case "15" : prepared.Remove(CInt(values(0))) ' sp_unprepare
             Case Else
                 output.Error(2812, 16, "Could not find stored procedure '" & procedure & "'.")
                 output.Done(&HFE, 2)
