@@ -530,8 +530,8 @@ Public Class DB
         Return ExecuteReader(cmdType, cmdText, Nothing)
     End Function
     ''' <summary>
-    ''' The reader is returned on a connection that this method creates and opens. Nothing here
-    ''' closes that connection, so the caller must release it along with the reader.
+    ''' The reader is returned on a connection that this method creates and opens; closing the
+    ''' reader closes that connection.
     ''' </summary>
     Public Function ExecuteReader(ByVal cmdType As CommandType, ByVal cmdText As String, ByVal cmdParms() As DbParameter) As DbDataReader
         Dim factory As DbProviderFactory
@@ -550,20 +550,17 @@ Public Class DB
 
             PrepareCommand(oCommand, oConnection, cmdType, cmdText, cmdParms)
             Dim oReader As DbDataReader
-            oReader = oCommand.ExecuteReader
+            oReader = oCommand.ExecuteReader(CommandBehavior.CloseConnection)
 
             oCommand.Parameters.Clear()
-            If IsNothing(cmdParms) = False Then
-                For Each oParameter As DbParameter In cmdParms
-                    oCommand.Parameters.Add(oParameter)
-                Next
-            End If
 
             Return oReader
 
         Catch ex As DbException
+            oConnection.Close()
             Throw New Exception("SQL Exception ", ex)
         Catch ex As Exception
+            oConnection.Close()
             Throw New Exception("ExecuteReader", ex)
         Finally
             oCommand = Nothing
@@ -772,10 +769,6 @@ Public Class DB
                 vsConnectionString = "Provider=SQLBaseOLEDB;server=" & msDBServer & ";Initial Catalog=" & msDBID & ";User ID=" & msDBUserID & ";Password=" & msDBUserPass & ";Persist Security Info=False"
             Case DatabaseBrand.ACCESS
                 vsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & msDBPath & ""
-                ' Runs after the string is built and shortens the shared DBPath by three
-                ' characters on every call. For example, "C:\data\app.mdb" becomes "C:\data\app."
-                ' for the next call. A path shorter than three characters makes Left throw.
-                msDBPath = Left(msDBPath, Len(msDBPath) - 3)
             Case DatabaseBrand.ORACLEB
                 vsConnectionString = "Provider=MSDAORA.1;Data Source=" & msDBID & ";User ID=" & msDBUserID & ";Password=" & msDBUserPass & ";Persist Security Info=False"
             Case Else

@@ -1178,6 +1178,7 @@ ID_PrivateProfileGetSectionErr:
             Loop
 
             If lvErrorNumber <> 0 Then
+                rsDataReader.Close()
                 If mvarDebugMode Then
                     ID_WriteLogEntry(lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: " & mvarAppLoginUserID), "L")
                 End If
@@ -1421,11 +1422,12 @@ ID_PrivateProfileGetSectionErr:
         FieldType = reader.GetDataTypeName(FieldIndex)
 
         If Not reader.IsDBNull(FieldIndex) Then
-            If FieldType = "DBTYPE_TIME STAMP" _
+            If FieldType = "DBTYPE_DBTIMESTAMP" _
                     Or FieldType = "DBTYPE_DATE" _
                     Or FieldType = "DBTYPE_TIME" _
-                    Or FieldType = "nDTYPE_DATETIME" _
-                    Or FieldType = "nDBTYPE_TIME STAMP" _
+                    Or FieldType = "DTYPE_DATETIME" _
+                    Or FieldType = "datetime" _
+                    Or FieldType = "nDBTYPE_DBTIMESTAMP" _
                     Or FieldType = "nDBTYPE_DATE" _
                     Or FieldType = "nDBTYPE_TIME" _
                     Or FieldType = "nDTYPE_DATETIME" _
@@ -1947,6 +1949,7 @@ ID_EncodeStringErr:
         lvEntryType = ID2_AssignField(rsDataReader, "EVENT_TYPE", False)
 
         If Not lvEntryType Then
+            rsDataReader.Close()
             lvErrorNumber = ERROR_RequestFlowNotActive
             Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber))
             Exit Function
@@ -2189,20 +2192,20 @@ ID_DateToInsUpdFormatErr:
             End If
 
             vsUserID = "'" & Replace(vsUserID.Trim().Substring(0,
-                Math.Min(20, vsUserID.Length)), "'", "''") & "'"
+                Math.Min(20, vsUserID.Trim().Length)), "'", "''") & "'"
 
             If String.IsNullOrEmpty(vsExceptionCode) Then
                 vsExceptionCode = "NULL"
             Else
                 vsExceptionCode = "'" & Replace(vsExceptionCode.Trim().Substring(0,
-                Math.Min(3, vsExceptionCode.Length)), "'", "''") & "'"
+                Math.Min(3, vsExceptionCode.Trim().Length)), "'", "''") & "'"
             End If
 
             If String.IsNullOrEmpty(vsnote) Then
                 vsnote = "NULL"
             Else
                 vsnote = "'" & Replace(vsnote.Trim().Substring(0,
-                Math.Min(If(DB.DBBrand = DatabaseBrand.ACCESS, 254, 1000), vsnote.Length)), "'", "''") & "'"
+                Math.Min(If(DB.DBBrand = DatabaseBrand.ACCESS, 254, 1000), vsnote.Trim().Length)), "'", "''") & "'"
             End If
 
             Try
@@ -2226,6 +2229,8 @@ ID_DateToInsUpdFormatErr:
                 End If
                 Err.Raise(lvErrorNumber, lvProcedure, lvStatementName & vbNewLine & "Database Statement: " & insAuditCmd.CommandText)
                 Return False
+            Finally
+                insAuditCmd = Nothing
             End Try
 
         Catch ex As Exception
@@ -2256,7 +2261,7 @@ ID_DateToInsUpdFormatErr:
 
             vsRequestNumber = Trim(vsRequestNumber)
             If Len(vsRequestNumber) = 0 Then
-                ID_WriteLogEntry("Request Number Not Supplied", "", lvProcedure)
+                ID_WriteLogEntry("Request Number Not Supplied", "", "L")
 
                 Throw New Exception("Invalid Request Number.")
             End If
@@ -2265,19 +2270,19 @@ ID_DateToInsUpdFormatErr:
 
             vsStatusLocation = vsStatusLocation.Trim()
             If vsStatusLocation.Length > 1 Then
-                ID_WriteLogEntry("Invalid Status Location Supplied", "", lvProcedure)
+                ID_WriteLogEntry("Invalid Status Location Supplied", "", "L")
                 Throw New Exception("Invalid Status Location Supplied.")
             End If
 
 
             vsStatusFunction = vsStatusFunction.Trim()
             If vsStatusFunction.Length > 1 Then
-                ID_WriteLogEntry("Invalid Status Function Supplied", "", lvProcedure)
+                ID_WriteLogEntry("Invalid Status Function Supplied", "", "L")
                 Throw New Exception("Invalid Status Function Supplied.")
             End If
 
             If String.IsNullOrEmpty(vsUserID) Then
-                ID_WriteLogEntry("The currently logged in user was not supplied", "", lvProcedure)
+                ID_WriteLogEntry("The currently logged in user was not supplied", "", "L")
                 Throw New Exception("The currently logged in user was not supplied.")
             End If
 
@@ -2294,13 +2299,13 @@ ID_DateToInsUpdFormatErr:
             End If
 
             vsUserID = "'" & Replace(vsUserID.Trim().Substring(0,
-                Math.Min(20, vsUserID.Length)), "'", "''") & "'"
+                Math.Min(20, vsUserID.Trim().Length)), "'", "''") & "'"
 
             If String.IsNullOrEmpty(vsExceptionCode) Then
                 vsExceptionCode = "NULL"
             Else
                 vsExceptionCode = "'" & Replace(vsExceptionCode.Trim().Substring(0,
-                Math.Min(3, vsExceptionCode.Length)), "'", "''") & "'"
+                Math.Min(3, vsExceptionCode.Trim().Length)), "'", "''") & "'"
             End If
 
             If String.IsNullOrEmpty(vsnote) Then
@@ -2319,7 +2324,7 @@ ID_DateToInsUpdFormatErr:
                             vsExceptionCode & ", " & vsnote &
                             ")")
                 End If
-                ID_WriteLogEntry("insAuditCmd: " & lvErrStatement, "", lvProcedure)
+                ID_WriteLogEntry("insAuditCmd: " & lvErrStatement, "", "L")
                 rowsAffected = insAuditCmd.ExecuteNonQuery()
                 insAuditCmd.Dispose()
                 insAuditCmd = Nothing
@@ -2329,22 +2334,25 @@ ID_DateToInsUpdFormatErr:
                 End If
 
             Catch ex As Exception
-                ID_WriteLogEntry("Inner: " & ex.Message, "", lvProcedure)
+                ID_WriteLogEntry("Inner: " & ex.Message, "", "L")
                 lvErrorNumber = Err.Number
                 lvProcedure = lvProcedure & " - " & lvStatementName
                 lvStatementName = Err.Description
                 ID_WriteLogEntry(lvStatementName & vbNewLine & "Database Statement: " & lvErrStatement, "",
-                                 lvProcedure)
+                                 "L")
 
                 Err.Raise(lvErrorNumber, lvProcedure, lvStatementName & vbNewLine & "Database Statement: " & lvErrStatement)
                 Exit Sub
+            Finally
+                insAuditCmd = Nothing
             End Try
 
         Catch ex As Exception
             Dim ErrMsg As String = "Error: " & ex.Message
-            ID_WriteLogEntry("Outer: " & ErrMsg, "", lvProcedure)
-            ID_WriteLogEntry(ErrMsg, "", lvProcedure)
-            ID_WriteLogEntry(ErrMsg, vsRequestNumber, lvProcedure)
+            ID_WriteLogEntry("Outer: " & ErrMsg, "", "L")
+            ID_WriteLogEntry(ErrMsg, "", "L")
+            ID_WriteLogEntry(ErrMsg, vsRequestNumber, "S")
+            Throw
         End Try
 
     End Sub

@@ -49,14 +49,17 @@ Public Class DBEngineTests
         Assert.Equal(1, db.ExecuteRow(CommandType.Text, "SELECT ID FROM T_ITEM ORDER BY ID")("ID"))
         Assert.Null(db.ExecuteRow(CommandType.Text, "SELECT ID FROM T_ITEM WHERE ID = 99"))
 
-        Using reader = db.ExecuteReader(CommandType.Text, "SELECT ID, NAME, SEEN FROM T_ITEM ORDER BY ID")
+        Dim minimum = Parms(db.CreateParameter("@ID", DbType.Int32, 0))
+        Using reader = db.ExecuteReader(CommandType.Text, "SELECT ID, NAME, SEEN FROM T_ITEM WHERE ID > @ID ORDER BY ID", minimum)
             Assert.True(reader.Read())
             Assert.Equal("varchar", reader.GetDataTypeName(1))
             Assert.Equal("one", reader.GetString(1))
             Assert.Equal("20261201100000", RF.ID2_AssignField(reader, "SEEN", True))
+            Assert.Equal("2026-12-01 10:00:00", RF.ID2_GetString(reader, "SEEN"))
             Assert.True(reader.Read())
             Assert.False(reader.Read())
         End Using
+        Assert.Equal(2, CInt(db.ExecuteScalar(CommandType.Text, "SELECT COUNT(*) FROM T_ITEM WHERE ID > @ID", minimum)))
     End Sub
 
     <Fact>

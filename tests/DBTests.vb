@@ -31,13 +31,12 @@ Public Class DBTests
     End Sub
 
     <Fact>
-    Public Sub AccessShortensDBPathOnEachCall()
+    Public Sub AccessKeepsDBPathOnEachCall()
         db.DBBrand = DB.DatabaseBrand.ACCESS
         db.DBPath = "C:\data\app.mdb"
         Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\data\app.mdb", db.GetConnectionString())
-        Assert.Equal("C:\data\app.", db.DBPath)
-        Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\data\app.", db.GetConnectionString())
-        Assert.Equal("C:\data\a", db.DBPath)
+        Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\data\app.mdb", db.GetConnectionString())
+        Assert.Equal("C:\data\app.mdb", db.DBPath)
     End Sub
 
     <Fact>
