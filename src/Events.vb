@@ -7,6 +7,7 @@ Public Class Events
     Implements System.Collections.IEnumerator
 
     Private mCol As Collection
+    Private mEnum As System.Collections.IEnumerator
 
     Function GetEnumerator() As System.Collections.IEnumerator Implements _
                System.Collections.IEnumerable.GetEnumerator
@@ -17,16 +18,17 @@ Public Class Events
 
     ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
         Get
-            Return Me.GetEnumerator.Current
+            Return mEnum.Current
         End Get
     End Property
 
     Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
-        Return Me.GetEnumerator.MoveNext
+        If mEnum Is Nothing Then mEnum = Me.GetEnumerator
+        Return mEnum.MoveNext
     End Function
 
     Sub Reset() Implements System.Collections.IEnumerator.Reset
-        Me.GetEnumerator.Reset()
+        mEnum = Nothing
     End Sub
 
     ''' <summary>

@@ -4,22 +4,24 @@ Public Class QueueRecords
     ''' A Visual Basic Collection: items are 1-based, and adding a key already present throws.
     ''' </summary>
     Private mCol As Collection
+    Private mEnum As System.Collections.IEnumerator
 
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
         Return mCol.GetEnumerator
     End Function
 
     Public Sub Reset() Implements System.Collections.IEnumerator.Reset
-        GetEnumerator.Reset()
+        mEnum = Nothing
     End Sub
 
     Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
-        Return GetEnumerator.MoveNext
+        If mEnum Is Nothing Then mEnum = GetEnumerator
+        Return mEnum.MoveNext
     End Function
 
     Public ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
         Get
-            Return GetEnumerator.Current
+            Return mEnum.Current
         End Get
     End Property
 

@@ -22,6 +22,7 @@ Public Class SpecialCharacters
     Implements System.Collections.IEnumerable, System.Collections.IEnumerator
 
     Private mCol As Collection
+    Private mEnum As System.Collections.IEnumerator
 
     Public Function Add(ByVal SpecialCharacter As String _
           , Optional ByVal sKey As String = "") As SpecialCharacter
@@ -48,15 +49,16 @@ Public Class SpecialCharacters
 
     ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
         Get
-            Current = GetEnumerator.Current
+            Current = mEnum.Current
         End Get
     End Property
     Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
-        MoveNext = GetEnumerator.MoveNext
+        If mEnum Is Nothing Then mEnum = GetEnumerator
+        MoveNext = mEnum.MoveNext
     End Function
 
     Public Sub Reset() Implements System.Collections.IEnumerator.Reset
-        GetEnumerator.Reset()
+        mEnum = Nothing
     End Sub
 
     ''' <summary>

@@ -17,6 +17,7 @@ Public Class StopWords
     Implements System.Collections.IEnumerable, System.Collections.IEnumerator
 
     Private mCol As Collection
+    Private mEnum As System.Collections.IEnumerator
 
     ''' <summary>
     ''' Both parameters are ByRef, so callers must pass variables or expressions. The values are
@@ -47,15 +48,16 @@ Public Class StopWords
 
     ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
         Get
-            Current = GetEnumerator.Current
+            Current = mEnum.Current
         End Get
     End Property
     Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
-        MoveNext = GetEnumerator.MoveNext
+        If mEnum Is Nothing Then mEnum = GetEnumerator
+        MoveNext = mEnum.MoveNext
     End Function
 
     Public Sub Reset() Implements System.Collections.IEnumerator.Reset
-        GetEnumerator.Reset()
+        mEnum = Nothing
     End Sub
 
     ''' <summary>

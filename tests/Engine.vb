@@ -11,6 +11,16 @@ Module Engine
         Return Statics.RF
     End Function
 
+    ''' <summary>The items a collection's own IEnumerator members give after a Reset, 100 at the most.</summary>
+    Function Walked(ByVal items As IEnumerator) As List(Of Object)
+        Dim seen As New List(Of Object)
+        items.Reset()
+        While seen.Count < 100 AndAlso items.MoveNext()
+            seen.Add(items.Current)
+        End While
+        Return seen
+    End Function
+
     ''' <summary>The error number less vbObjectError, and the message, of what a start raised.</summary>
     Function StartError(Optional ByVal folder As String = Nothing) As Tuple(Of Integer, String)
         Try

@@ -10,6 +10,11 @@ Public Class EngineTests
         Assert.Equal(0, engine.Events.Item(1).EventID)
         Assert.Equal("Sent to Supplier", engine.Events.Item("20").EventDesc)
         Assert.Contains("REQUEST_NUMBER", engine.Fields.Cast(Of RF_Field).Select(Function(f) f.Field))
+        Assert.Equal({0, 10, 20, 30}, Walked(engine.Events).Select(Function(e) CInt(CType(e, RF_Event).EventID)))
+        Assert.Equal(engine.Fields.Cast(Of Object), Walked(engine.Fields))
+        engine.SpecialCharacters.Add("~") : engine.StopWords.Add("the")
+        Assert.Equal("~", CType(Walked(engine.SpecialCharacters).Single(), SpecialCharacter).SpecialCharacter)
+        Assert.Equal("the", CType(Walked(engine.StopWords).Single(), StopWord).StopWord)
         Assert.False(engine.IxletecActive)
         Assert.Equal("The Activation Key is invalid or has expired.  Invalid Activation Key.", engine.LastErrorMessage)
     End Sub

@@ -10,6 +10,8 @@ Public Class SearchQueueTests
         Dim flow = Queue()
         Assert.Equal(3, flow.ID_SearchQueue())
         Assert.Equal({"R-1001", "R-1002", "R-1003"}, flow.QueueRecords.Cast(Of QueueRecord).Select(Function(q) q.RequestNumber))
+        Walked(flow.QueueRecords) ' walked twice: Reset starts the walk again
+        Assert.Equal({"R-1001", "R-1002", "R-1003"}, Walked(flow.QueueRecords).Select(Function(q) CType(q, QueueRecord).RequestNumber))
         Assert.Equal(20, flow.EventID)
         Assert.Equal("BORROW", flow.QueueType)
         Assert.Equal("SENT", flow.RequestStatus)
@@ -61,7 +63,7 @@ Public Class SearchQueueTests
             Assert.Equal(1005, Err.Number - vbObjectError)
         Finally
             Sql("UPDATE ID_EVENT SET EVENT_TYPE = 1 WHERE EVENT_ID = 0")
-            Fresh() ' the raise leaves the engine's reader open: "Application Terminated"
         End Try
+        Assert.Equal(3, flow.ID_SearchQueue())
     End Sub
 End Class
