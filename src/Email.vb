@@ -86,11 +86,14 @@ Public Class Email
 
             ' Credentials and SSL are not set here, so they come from SmtpClient defaults or the
             ' application's mail settings.
-            Dim sc As New SmtpClient(msHost, miPort)
-            sc.Send(oMessage)
+            Using sc As New SmtpClient(msHost, miPort)
+                sc.Send(oMessage)
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.ToString)
+        Finally
+            oMessage.Dispose()
         End Try
 
     End Sub

@@ -304,14 +304,15 @@ Public Class SMTP
                 Case eTEXT.TEXT_UTF8
                     moMailMsg.BodyEncoding = System.Text.Encoding.UTF8
             End Select
-            Dim SmtpMail As New SmtpClient()
-            SmtpMail.Host = (msServer)
-            SmtpMail.Port = (miPort)
-            SmtpMail.EnableSsl = mbEnableSSL
-            ' Credentials are always attached, built from empty strings when UserName and
-            ' UserPassword were never set.
-            SmtpMail.Credentials = (New NetworkCredential((msUserName), (msUserPassword)))
-            SmtpMail.Send(moMailMsg)
+            Using SmtpMail As New SmtpClient()
+                SmtpMail.Host = (msServer)
+                SmtpMail.Port = (miPort)
+                SmtpMail.EnableSsl = mbEnableSSL
+                ' Credentials are always attached, built from empty strings when UserName and
+                ' UserPassword were never set.
+                SmtpMail.Credentials = (New NetworkCredential((msUserName), (msUserPassword)))
+                SmtpMail.Send(moMailMsg)
+            End Using
 
 
             Return True
@@ -319,7 +320,7 @@ Public Class SMTP
             vsError = ex.Message
         Finally
             'do disposal
-            moMailMsg.Attachments.Dispose()
+            moMailMsg?.Attachments.Dispose()
             ' The message is dropped after every send, whether it failed or not, so one SMTP
             ' instance sends one message. Any later Add or Send call hits the null reference and
             ' returns False.
@@ -391,9 +392,9 @@ Public Class SMTP
         Try
             ' An empty string attaches nothing yet returns True, even when a name was given.
             If vsAttachString <> "" Then 'if there is no string maybe filename only
-                ' The characters are encoded as ASCII, not decoded from Base64; anything above 127
-                ' becomes "?", so "Grüße" is attached as "Gr??e".
-                Dim byt() As Byte = System.Text.Encoding.ASCII.GetBytes(vsAttachString)
+                ' The string is Base64, as ConvertFileToBase64 gives it, and is decoded to the bytes
+                ' that are attached.
+                Dim byt() As Byte = Convert.FromBase64String(vsAttachString)
                 Dim MS As MemoryStream = New MemoryStream(byt)
                 Dim attach As System.Net.Mail.Attachment
                 attach = New System.Net.Mail.Attachment(MS, vsAttachName) 'get the file out ;-)
@@ -511,9 +512,7 @@ Public Class SMTP
         Try
             'read file into byte-array
             If My.Computer.FileSystem.FileExists(vsFileName) Then
-                ' FileMode.Open alone requests read and write access, so a read-only file, or one
-                ' another process holds open without sharing write access, fails here.
-                Using stream As FileStream = New FileStream(vsFileName, FileMode.Open)
+                Using stream As FileStream = New FileStream(vsFileName, FileMode.Open, FileAccess.Read)
                     Dim bytes() As Byte
                     Dim reader As New BinaryReader(stream)
                     ' stream.Length is a Long narrowed to Integer under Option Strict Off; a file
@@ -537,7 +536,7 @@ Public Class SMTP
     End Function
     Public Function ConvertStringToBase64(ByVal vsTextString As String, ByRef vsReturnValue As String, Optional ByRef vsError As String = "") As Boolean
         Try
-            ' This uses UTF-8, unlike the ASCII of AddAttachmentbyData: "ä" becomes bytes C3 A4
+            ' This uses UTF-8: "ä" becomes bytes C3 A4
             ' and then "w6Q=".
             Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(vsTextString)
             vsReturnValue = Convert.ToBase64String(bytes)

@@ -30,7 +30,9 @@ Public Class SmtpTests
         Dim smtp = NewSmtp("smtp-parts")
         Dim err As String = ""
         Assert.True(smtp.AddAttachment(TempFile("file.txt", "from a file"), err), err)
-        Assert.True(smtp.AddAttachmentbyData("data bytes", "data.txt", err), err)
+        Dim data As String = ""
+        Assert.True(smtp.ConvertFileToBase64(TempFile("data.txt", "data bytes"), data, err), err)
+        Assert.True(smtp.AddAttachmentbyData(data, "data.txt", err), err)
         Assert.True(smtp.AddAttach(New SMTP.Attach With {.Body = "body text", .Attachname = "body.txt"}, err), err)
         Assert.True(smtp.AddAttach(New SMTP.Attach With {.ContentStream = Text.Encoding.ASCII.GetBytes("stream bytes"), .Attachname = "stream.bin"}, err), err)
         Dim typed As New SMTP.Attach With {.Filepath = TempFile("typed.xml", "<a/>"), .TransferEncoding = SMTP.Attach.TRANSFER_ENCODING.Base64}
@@ -71,6 +73,7 @@ Public Class SmtpTests
         Assert.True(smtp.SendEmailMessage(err), err)
         Assert.False(smtp.AddHeader("X-Late", "1", err))
         Assert.False(smtp.AddAttachmentbyData("late", "late.txt", err))
+        Assert.False(smtp.SendEmailMessage(err))
         Assert.Single(Find("smtp-once"))
     End Sub
 
@@ -86,7 +89,10 @@ Public Class SmtpTests
         Assert.False(smtp.ConvertBase64ToString("not base64!", decoded, err))
         Assert.Contains("FormatException", err)
 
-        Assert.True(smtp.ConvertFileToBase64(TempFile("f.txt", "abc"), encoded, err))
+        Dim file = TempFile("f.txt", "abc")
+        Using held As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Assert.True(smtp.ConvertFileToBase64(file, encoded, err), err)
+        End Using
         Assert.Equal("YWJj", encoded)
         err = ""
         Assert.False(smtp.ConvertFileToBase64("/no/such/file.txt", encoded, err))
