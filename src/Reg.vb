@@ -56,6 +56,7 @@ Public Class Reg
                 oKeySection = ParentKey.CreateSubKey(SubKey)
             End If
             oKeySection.SetValue(ValueName, Value)
+            oKeySection.Close()
             Return True
         Catch ex As Exception
             Return False
@@ -68,12 +69,13 @@ Public Class Reg
             ' Opened writable even though it only reads, so it needs write access. A missing key
             ' and denied access both give False. A missing value still gives True, with Value set
             ' to Nothing.
-            Dim oKeySection As RegistryKey = ParentKey.OpenSubKey(SubKey, True)
-            If oKeySection Is Nothing Then
-                Throw New Exception("La Key del registro no existe")
-            End If
-            Value = oKeySection.GetValue(ValueName)
-            Return True
+            Using oKeySection As RegistryKey = ParentKey.OpenSubKey(SubKey, True)
+                If oKeySection Is Nothing Then
+                    Throw New Exception("La Key del registro no existe")
+                End If
+                Value = oKeySection.GetValue(ValueName)
+                Return True
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -84,13 +86,14 @@ Public Class Reg
 
             ' A missing key gives False; a missing value makes DeleteValue throw, which also ends
             ' as False.
-            Dim oKeySection As RegistryKey = ParentKey.OpenSubKey(SubKey, True)
-            If oKeySection Is Nothing = False Then
-                oKeySection.DeleteValue(ValueName)
-                Return True
-            Else
-                Return False
-            End If
+            Using oKeySection As RegistryKey = ParentKey.OpenSubKey(SubKey, True)
+                If oKeySection Is Nothing = False Then
+                    oKeySection.DeleteValue(ValueName)
+                    Return True
+                Else
+                    Return False
+                End If
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -110,7 +113,7 @@ Public Class Reg
         'CreateSubKey
         Try
             ' CreateSubKey also opens an existing key, so True whether or not it already existed.
-            ParentKey.CreateSubKey(SubKey)
+            ParentKey.CreateSubKey(SubKey).Close()
             Return True
         Catch ex As Exception
             Return False
@@ -121,14 +124,15 @@ Public Class Reg
         Try
 
             ' Opened read-only. On False, strSubKeys is left as the caller passed it.
-            Dim oKeySection As RegistryKey = ParentKey.OpenSubKey(SubKey)
+            Using oKeySection As RegistryKey = ParentKey.OpenSubKey(SubKey)
 
-            If Not oKeySection Is Nothing Then
-                strSubKeys = oKeySection.GetSubKeyNames
-                Return True
-            Else
-                Return False
-            End If
+                If Not oKeySection Is Nothing Then
+                    strSubKeys = oKeySection.GetSubKeyNames
+                    Return True
+                Else
+                    Return False
+                End If
+            End Using
         Catch ex As Exception
             Return False
         End Try
