@@ -650,7 +650,7 @@ Public Class RequestFlow
             If mvarQueueCount = 0 Then
                 mvarRequestNumber = Value
             Else
-                Err.Raise(-2147221504 + ERROR_RequestNumberReadOnly, "RequestFlow Class (Let RequestNumber)", ID_IxletecErrorMessage(ERROR_RequestNumberReadOnly))
+                Err.Raise(vbObjectError + ERROR_RequestNumberReadOnly, "RequestFlow Class (Let RequestNumber)", ID_IxletecErrorMessage(ERROR_RequestNumberReadOnly))
             End If
         End Set
     End Property
@@ -845,7 +845,7 @@ Public Class RequestFlow
             Dim lvErrorNumber As Int16
             lvErrorNumber = ERROR_IxletecINIAccessError
             ID_WriteLogEntry(lvProcedure, "", "L")
-            Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "Looking in directory: " & lsIniPathAndFilename))
+            Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "Looking in directory: " & lsIniPathAndFilename))
             Exit Sub
         End If
 
@@ -1093,7 +1093,7 @@ ID_PrivateProfileGetSectionErr:
                     lvErrorNumber = ERROR_ApplicationNotConfigured
                     If mvarDebugMode Then ID_WriteLogEntry(lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, vbNewLine & _
                             "Database Statement: " & rsCommand.CommandText), "L")
-                    Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, vbNewLine & _
+                    Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, vbNewLine & _
                             "Database Statement: " & rsCommand.CommandText))
                     Exit Function
                 End If
@@ -1127,7 +1127,7 @@ ID_PrivateProfileGetSectionErr:
                 If mvarDebugMode Then
                     ID_WriteLogEntry(lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: The User ID is missing."), "L")
                 End If
-                Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "The User ID is missing."))
+                Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "The User ID is missing."))
                 Exit Function
             End If
 
@@ -1161,10 +1161,10 @@ ID_PrivateProfileGetSectionErr:
                     ID_WriteLogEntry(lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: " & mvarAppLoginUserID), "L")
                 End If
                 If mvarAppLoginUserID = "" Then
-                    Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "The User ID is missing."))
+                    Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "The User ID is missing."))
                     Exit Function
                 End If
-                Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: " & mvarAppLoginUserID))
+                Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: " & mvarAppLoginUserID))
                 Exit Function
             End If
             lvErrorNumber = ERROR_ApplicationInvalidUserID
@@ -1182,7 +1182,7 @@ ID_PrivateProfileGetSectionErr:
                 If mvarDebugMode Then
                     ID_WriteLogEntry(lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: " & mvarAppLoginUserID), "L")
                 End If
-                Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: " & mvarAppLoginUserID))
+                Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "User ID: " & mvarAppLoginUserID))
                 Exit Function
             End If
 
@@ -1951,7 +1951,7 @@ ID_EncodeStringErr:
         If Not lvEntryType Then
             rsDataReader.Close()
             lvErrorNumber = ERROR_RequestFlowNotActive
-            Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber))
+            Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber))
             Exit Function
 
         End If
@@ -2660,7 +2660,7 @@ ID_GenerateActivationKeyErr:
         Catch lvError
             lvErrorNumber = Err.Number
             lvScriptName = Err.Source
-            lvWork = ID_IxletecErrorMessage(lvErrorNumber - -2147221504, Err.Description)
+            lvWork = ID_IxletecErrorMessage(lvErrorNumber - vbObjectError, Err.Description)
             If lvWork <> "Unknown Error" Then 'When ID_IxletecErrorNumber returns "Unknown Error", there is no User Friendly Error Message Defined.
                 lvProcedure = lvScriptName
                 lvWork2 = lvWork
@@ -2694,7 +2694,7 @@ ID_GenerateActivationKeyErr:
         Catch ex As Exception
             lvErrorNumber = Err.Number
             lvScriptName = Err.Source
-            lvWork = ID_IxletecErrorMessage(lvErrorNumber - -2147221504, Err.Description)
+            lvWork = ID_IxletecErrorMessage(lvErrorNumber - vbObjectError, Err.Description)
             If lvWork <> "Unknown Error" Then
                 lvProcedure = lvScriptName
                 lvStatementName = lvWork
@@ -2715,7 +2715,7 @@ ID_GenerateActivationKeyErr:
             If mvarDebugMode Then
                 ID_WriteLogEntry(lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWorkString), "L")
             End If
-            Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWorkString))
+            Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWorkString))
             Exit Sub
         End If
 
@@ -2743,7 +2743,7 @@ ID_GenerateActivationKeyErr:
         Catch ex As Exception
             lvErrorNumber = Err.Number
             lvScriptName = Err.Source
-            lvWork = ID_IxletecErrorMessage(lvErrorNumber - -2147221504, Err.Description)
+            lvWork = ID_IxletecErrorMessage(lvErrorNumber - vbObjectError, Err.Description)
             If lvWork <> "Unknown Error" Then
                 lvProcedure = lvScriptName
                 lvStatementName = lvWork
@@ -2771,7 +2771,7 @@ ID_GenerateActivationKeyErr:
         Catch ex As Exception
             lvErrorNumber = Err.Number
             lvScriptName = Err.Source
-            lvWork = ID_IxletecErrorMessage(lvErrorNumber - -2147221504, Err.Description)
+            lvWork = ID_IxletecErrorMessage(lvErrorNumber - vbObjectError, Err.Description)
             If lvWork <> "Unknown Error" Then
                 lvProcedure = lvScriptName
                 lvStatementName = lvWork
@@ -2791,7 +2791,7 @@ ID_GenerateActivationKeyErr:
             If mvarDebugMode Then
                 ID_WriteLogEntry(lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWorkString), "L")
             End If
-            Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWorkString))
+            Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWorkString))
             Exit Sub
         End If
         mvarFields = New Fields
@@ -2804,7 +2804,7 @@ ID_GenerateActivationKeyErr:
         Catch ex As Exception
             lvErrorNumber = Err.Number
             lvScriptName = Err.Source
-            lvWork = ID_IxletecErrorMessage(lvErrorNumber - -2147221504, Err.Description)
+            lvWork = ID_IxletecErrorMessage(lvErrorNumber - vbObjectError, Err.Description)
             If lvWork <> "Unknown Error" Then
                 lvProcedure = lvScriptName
                 lvStatementName = lvWork
@@ -2899,7 +2899,7 @@ ID_GenerateActivationKeyErr:
         oFileInfo = New IO.FileInfo(lvIniPathAndFilename)
         If Not oFileInfo.Exists Then
             lvErrorNumber = ERROR_IxletecINIAccessError
-            Err.Raise(-2147221504 + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "Looking in directory: " & lvIniPathAndFilename))
+            Err.Raise(vbObjectError + lvErrorNumber, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "Looking in directory: " & lvIniPathAndFilename))
             Exit Sub
         End If
 
@@ -3065,7 +3065,7 @@ ID_GenerateActivationKeyErr:
                 lvWork2 = Err.Description
             End If
             lvErrorNumber = ERROR_ODBCConnectError
-            Err.Raise(lvErrorNumber + -2147221504, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "Connection String: " & mvarDatabaseConnection.ConnectionString))
+            Err.Raise(lvErrorNumber + vbObjectError, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, "Connection String: " & mvarDatabaseConnection.ConnectionString))
             Exit Sub
         End Try
 
@@ -3081,7 +3081,7 @@ ID_GenerateActivationKeyErr:
             End If
             If lvWork2 <> "" Then
                 lvErrorNumber = ERROR_MandatorySettingMissing
-                Err.Raise(lvErrorNumber + -2147221504, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWork2))
+                Err.Raise(lvErrorNumber + vbObjectError, lvProcedure, ID_IxletecErrorMessage(lvErrorNumber, lvWork2))
                 Exit Sub
             End If
 
