@@ -610,8 +610,7 @@ Public Class DB
             If table.Rows.Count = 0 Then
                 Return Nothing
             Else
-                Dim oRow As DataRow = table.Rows(0)
-                Return oRow
+                Return table.Rows(0)
             End If
 
 

@@ -1003,14 +1003,11 @@ ID_PrivateProfileGetSectionErr:
         'Returns False if Application is allowed to run. (No Kill file exists in IxletecRoot Directory)
         'Returns True if Application is NOT allowed to run. (A Kill file exists in the IxletecRoot Directory)
 
-        Dim lvSQL As String
         Dim lvProcedure As String = "ID_TerminateApp"
         Dim lvLoginStatus As String
-        Dim lvString As String
         Dim lvSQLOperator As String
         Dim lvSoloApp As String
         Dim rsCommand As DbCommand
-        Dim rsAccessCommand As DbCommand
         Dim rsDataReader As DbDataReader
         Dim lvSafeStatement As String
 
@@ -1131,14 +1128,10 @@ ID_PrivateProfileGetSectionErr:
                 Exit Function
             End If
 
-            rsAccessCommand = rsCommand
-            With rsAccessCommand
-                .CommandText = "SELECT   ACCESS_USER, ACCESS_PASS " &
-                              "FROM " & mvarDB.DBPath & "ID_ACCESS_USER " &
-                              "WHERE    ACCESS_USER = '" & Replace(mvarAppLoginUserID, "'", "''") & "' " &
-                              "AND      ACCESS_PASS = '" & Replace(mvarAppLoginPassword, "'", "''") & "' "
-            End With
-            rsAccessCommand = Nothing
+            .CommandText = "SELECT   ACCESS_USER, ACCESS_PASS " &
+                          "FROM " & mvarDB.DBPath & "ID_ACCESS_USER " &
+                          "WHERE    ACCESS_USER = '" & Replace(mvarAppLoginUserID, "'", "''") & "' " &
+                          "AND      ACCESS_PASS = '" & Replace(mvarAppLoginPassword, "'", "''") & "' "
             lvStatementName = "***** SQL error on ID_ACCESS_USER (Select) *****"
             lvErrorNumber = 0
             Try
@@ -1684,7 +1677,6 @@ ID_EncodeStringErr:
         Dim lvTempAttachFolder As String = ""
         Dim lvFileAttachment As String = ""
         Dim lvSmtp As SMTP
-        Dim lvFromAddress As String
         Dim lvRecipient As String
         Dim lvCC As String
         Dim lvHostName As String
@@ -1693,9 +1685,6 @@ ID_EncodeStringErr:
         Dim lvPwd As String
         Dim lvSender As String
         Dim lvReplyTo As String
-        Dim lvSubject As String
-        Dim lvNotifyMEssage As String
-        Dim lvTimerInterval As String
         Dim lvAttachmentFile As String = ""
         Dim lvTempDirectoryName As String
         Dim lvTempDirectory As String
@@ -1902,9 +1891,7 @@ ID_EncodeStringErr:
 
 #Region " Queue Processing"
     Function ID_SearchQueue(Optional ByVal trans As DbTransaction = Nothing) As Integer
-        Dim lvTransaction As Integer = 0
         Dim lvEntryType As Boolean
-        Dim lvSQL As String
         Dim lvRequestStatus As String
         Dim lvExceptionCode As String
         Dim lvSupplierDateSent As Date?
@@ -2246,7 +2233,6 @@ ID_DateToInsUpdFormatErr:
     Public Sub AddAuditRecord(ByVal vsRequestNumber As String, ByVal vsStatusLocation As String, ByVal vsStatusFunction As String, ByVal vsUserID As String, Optional ByRef vsExceptionCode As String = "", Optional ByRef vsnote As String = "")
         Dim lvErrorNumber As Integer
         Dim lvProcedure As String = "ID_AddAuditRecord"
-        Dim lvSQL As String
         Dim rowsAffected As Long
         Dim lvStatementName As String
         Dim lvErrStatement As String = ""
@@ -2636,7 +2622,6 @@ ID_GenerateActivationKeyErr:
 #Region " Methods in Code"
 
     Friend Sub New(ByVal suggestPath As String)
-        Dim lvWorking As Version
         Dim lvWork As String = ""
         Dim lvWork2 As String = ""
         Dim lvErrorNumber As Integer = 0
@@ -2875,8 +2860,6 @@ ID_GenerateActivationKeyErr:
     End Sub
     Public Sub ID_LoadIxletecINISettings()
         Dim lvErrorNumber As Integer
-        Dim lvConnectionString As String
-        Dim lvScriptName As String
         Dim lvIniPathAndFilename As String
         Dim oFileInfo As IO.FileInfo
         Dim lvWork As String
@@ -2885,7 +2868,6 @@ ID_GenerateActivationKeyErr:
         Dim lvProcedure As String = "ID_LoadIxletecINISettings"
         Dim lvError As Exception
         Dim lvValueString As String
-        Dim lvpos As Integer
 
         If System.Environment.OSVersion.Platform = PlatformID.Win32Windows Then
             mvarOSisNT = False
@@ -3100,8 +3082,6 @@ ID_GenerateActivationKeyErr:
         ' which is OK if you want the current time zone, 
         ' but if you want to convert to another time zone, or figure out a time zone for a different machine,
         ' or get a list of the different time zones, see the System.TimeZoneInfo class. 
-        Dim elapse As Integer
-        Dim elapse_offset As Integer
         Dim locale As System.TimeZoneInfo = System.TimeZoneInfo.Local
         vlTimeZoneBias = locale.BaseUtcOffset.TotalMinutes
 

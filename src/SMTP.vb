@@ -285,32 +285,31 @@ Public Class SMTP
             moMailMsg.IsBodyHtml = mbIsBodyHtml
 
             ' Set encoding in Mail Body.
-            Dim eTEXT As TEXT_ENCODING
             ' A BodyEncoding never set is 0, which no case matches, so the Default encoding set
             ' above stays in force.
             Select Case msBodyEncoding
-                Case eTEXT.TEXT_ASCII
+                Case TEXT_ENCODING.TEXT_ASCII
                     moMailMsg.BodyEncoding = System.Text.Encoding.ASCII
-                Case eTEXT.TEXT_BigEndianUnicode
+                Case TEXT_ENCODING.TEXT_BigEndianUnicode
                     moMailMsg.BodyEncoding = System.Text.Encoding.BigEndianUnicode
-                Case eTEXT.TEXT_Default
+                Case TEXT_ENCODING.TEXT_Default
                     moMailMsg.BodyEncoding = System.Text.Encoding.Default
-                Case eTEXT.TEXT_Unicode
+                Case TEXT_ENCODING.TEXT_Unicode
                     moMailMsg.BodyEncoding = System.Text.Encoding.Unicode
-                Case eTEXT.TEXT_UTF32
+                Case TEXT_ENCODING.TEXT_UTF32
                     moMailMsg.BodyEncoding = System.Text.Encoding.UTF32
-                Case eTEXT.TEXT_UTF7
+                Case TEXT_ENCODING.TEXT_UTF7
                     moMailMsg.BodyEncoding = System.Text.Encoding.UTF7
-                Case eTEXT.TEXT_UTF8
+                Case TEXT_ENCODING.TEXT_UTF8
                     moMailMsg.BodyEncoding = System.Text.Encoding.UTF8
             End Select
             Using SmtpMail As New SmtpClient()
-                SmtpMail.Host = (msServer)
-                SmtpMail.Port = (miPort)
+                SmtpMail.Host = msServer
+                SmtpMail.Port = miPort
                 SmtpMail.EnableSsl = mbEnableSSL
                 ' Credentials are always attached, built from empty strings when UserName and
                 ' UserPassword were never set.
-                SmtpMail.Credentials = (New NetworkCredential((msUserName), (msUserPassword)))
+                SmtpMail.Credentials = New NetworkCredential(msUserName, msUserPassword)
                 SmtpMail.Send(moMailMsg)
             End Using
 

@@ -1,7 +1,7 @@
 Public Module Statics
 
     Private cIxletecRoot As String
-    Private cRF As Object = Nothing
+    Private cRF As RequestFlow = Nothing
 
     Public Property IxletecRoot() As String
         Get
@@ -20,10 +20,10 @@ Public Module Statics
         Get
             If cRF Is Nothing Then
                 cRF = New RequestFlow(cIxletecRoot)
-                cIxletecRoot = CType(cRF, RequestFlow).IxletecRoot
+                cIxletecRoot = cRF.IxletecRoot
             End If
 
-            Return CType(cRF, RequestFlow)
+            Return cRF
         End Get
     End Property
 
