@@ -1687,7 +1687,7 @@ ID_EncodeStringErr:
         Dim lvReplyTo As String
         Dim lvAttachmentFile As String = ""
         Dim lvTempDirectoryName As String
-        Dim lvTempDirectory As String
+        Dim lvIniPathAndFilename As String
         Dim lvProcedure As String = "ID_SendMailNotification"
         Dim lvResult As String
         Dim lvError As Exception
@@ -1716,11 +1716,11 @@ ID_EncodeStringErr:
 
             'Get Notify Connection Information
 
-            lvTempDirectory = CompleteIxletecIniPath
+            lvIniPathAndFilename = CompleteIxletecIniPath
             lvSectionName = "SMTP Notification"
 
             lvHostName = ID_PrivateProfileGetString(lvSectionName, "NotifyEmailHostName",
-                        lvTempDirectory, 256)
+                        lvIniPathAndFilename, 256)
             If lvHostName = "" Then
                 mvarLastErrorMessage = "Notification Failed: Host Name not configured."
                 ID_WriteLogEntry(lvProcedure, mvarLastErrorMessage, "L")
@@ -1728,26 +1728,26 @@ ID_EncodeStringErr:
                 Exit Function
             End If
             lvMailPort = Val(ID_PrivateProfileGetString(lvSectionName, "NotifyEmailMailPort",
-                        lvTempDirectory, 256))
+                        lvIniPathAndFilename, 256))
 
             If lvMailPort = 0 Then
                 lvMailPort = 25
             End If
             lvSender = ID_PrivateProfileGetString(lvSectionName, "NotifyEmailSender",
-                        lvTempDirectory, 256)
+                        lvIniPathAndFilename, 256)
             lvReplyTo = ID_PrivateProfileGetString(lvSectionName, "NotifyEmailReplyTo",
-                    lvTempDirectory, 256)
+                    lvIniPathAndFilename, 256)
             lvRecipient = ID_PrivateProfileGetString(lvSectionName, "NotifyEmailRecipient",
-                        lvTempDirectory, 256)
+                        lvIniPathAndFilename, 256)
             lvCC = ID_PrivateProfileGetString(lvSectionName, "NotifyEmailCC",
-                        lvTempDirectory, 256)
+                        lvIniPathAndFilename, 256)
             lvUid = ID_PrivateProfileGetString(lvSectionName, "NotifyEmailUid",
-                           lvTempDirectory, 256)
+                           lvIniPathAndFilename, 256)
             lvPwd = ID_PrivateProfileGetString(lvSectionName, "NotifyemailPwd",
-                         lvTempDirectory, 256)
+                         lvIniPathAndFilename, 256)
 
             lvEnableSSL = IIf(ID_PrivateProfileGetString(lvSectionName, "UseSSL",
-            lvTempDirectory, 256).ToUpper = "Y", True, False)
+            lvIniPathAndFilename, 256).ToUpper = "Y", True, False)
 
             If vsSender = "" Then
                 vsSender = lvSender
